@@ -126,8 +126,8 @@ Public Class Productosucursal
 
 #Region "Actualizar"
     Public Function Actualizar(ByVal codProducto As Long, ByVal codSucursal As Long, _
-                               ByVal ultimocostoSuc As Long, _
-                               ByVal costoPPsuc As Long, ByVal codUsuario As String, ByVal codEmpresa As String) As Boolean
+                               ByVal ultimocostoSuc As String, _
+                               ByVal costoPPsuc As String, ByVal codUsuario As String, ByVal codEmpresa As String) As Boolean
 
         If ultimocostoSuc = "" Then ultimocostoSuc = "NULL"
         If costoPPsuc = "" Then costoPPsuc = "NULL"
@@ -139,12 +139,11 @@ Public Class Productosucursal
         cmd.Transaction = myTrans
         Try
             sql = ""
-            sql = " UPDATE PRODUCTOSSUCURSAL SET FECGRA = GETDATE(), ULTIMOCOSTOSUC = " & ultimocostoSuc & " , COSTOPPSUC = " & costoPPsuc & _
-            "  WHERE CODPRODUCTO = " & codProducto & " AND SUCURSAL = " & codSucursal & " "
+            sql = " UPDATE PRODUCTOSUCURSAL SET FECGRA = GETDATE(), ULTIMOCOSTOSUC = " & ultimocostoSuc & " , COSTOPPSUC = " & costoPPsuc & _
+            "  WHERE CODPRODUCTO = " & codProducto & " AND CODSUCURSAL = " & codSucursal & " "
 
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
-            dr.Close()
 
             auditoria.InsertarTabla("Migracion ProductoSucursal", "CodProducto : " & codProducto & " CodSucursal : " & codSucursal & " ", "UltimoCostoSucursal : " & ultimocostoSuc & " CostoPPsucursal : " & costoPPsuc & " ", 0, 1, 0, codUsuario, codEmpresa, cmd)
 
