@@ -136,7 +136,8 @@ Public Module Servidor
         Do
             cabecera = red.ReadBytes(8)
             tipo = cabecera(0)
-            datos.Write(red.ReadBytes(cabecera(2) * 256 + cabecera(3) - 8), 0, cabecera(2) * 256 + cabecera(3) - 8)
+            Dim cuerpo = red.ReadBytes(cabecera(2) * 256 + cabecera(3) - 8)
+            datos.Write(cuerpo, 0, cuerpo.Length)
         Loop Until (cabecera(1) And 1) = 1
         Return datos.ToArray()
     End Function

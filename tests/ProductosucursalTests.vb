@@ -66,11 +66,12 @@ Public Class ProductosucursalTests
     ' fails there (a product and branch inserted twice) rolls it back too.
     <Fact>
     Public Sub La_auditoria_se_deshace_con_la_transaccion()
+        Dim alta = "INSERT INTO PRODUCTOSUCURSAL (CODPRODUCTO, CODSUCURSAL) VALUES (301, 3)"
         Dim c = New BD.ABD().Abrir()
-        Dim cmd As New SqlCommand("INSERT INTO PRODUCTOSUCURSAL (CODPRODUCTO, CODSUCURSAL) VALUES (301, 3)", c, c.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarProducto"))
+        Dim cmd As New SqlCommand(alta, c, c.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarProducto"))
         cmd.ExecuteNonQuery()
         Call New SentAuditoria.Auditoria().InsertarTabla("Prueba", "301", "", 1, 0, 0, "ADMIN", "1", cmd)
-        cmd.CommandText = "INSERT INTO PRODUCTOSUCURSAL (CODPRODUCTO, CODSUCURSAL) VALUES (301, 3)"
+        cmd.CommandText = alta
         Assert.Throws(Of SqlException)(Sub() cmd.ExecuteNonQuery())
         cmd.Transaction.Rollback("InsertarProducto")
         Call New BD.ABD().Cerrar(c)
