@@ -68,7 +68,7 @@ Public Class Productosucursal
                   "VALUES (@CODPRODUCTO, @CODSUCURSAL, @CANTIDAD,  @STOCKINICIAL," & "@ULTIMOINVENTARIO" & ", " & "@UBICACION" & ", GETDATE(),  " & _
                   "@COSTOPPALCIERRE, @CANTIDADLIMITE, @ULTIMOCOSTOSUC, @COSTOPPSUC) "
 
-            FileOpen(1, "C:\LOCO.TXT", OpenMode.Output, OpenAccess.Write)
+            FileOpen(1, IO.Path.GetTempPath() & "LOCO.TXT", OpenMode.Output, OpenAccess.Write)
             WriteLine(1, sql)
             FileClose(1)
             cmd.CommandText = sql
@@ -200,6 +200,8 @@ Public Class Productosucursal
             End Try
 
         Finally
+            cmd.Parameters.Clear()
+            ser.Cerrar(sqlc)
         End Try
     End Function
 #End Region
