@@ -86,8 +86,8 @@ Public Class Productosucursal
             cmd.Parameters.AddWithValue("@ULTIMOCOSTOSUC", ValorParametro(ultimocostoSuc.Replace(",", ".")))
             cmd.Parameters.AddWithValue("@COSTOPPSUC", ValorParametro(costoPPsuc.Replace(",", ".")))
             ' This has the same effect as ValorParametro: the "NULL" marker becomes DBNull.Value.
-            cmd.Parameters.AddWithValue("@ULTIMOINVENTARIO", If(ultimoInventario = "NULL", CObj(DBNull.Value), CObj(ultimoInventario)))
-            cmd.Parameters.AddWithValue("@UBICACION", If(ubicacion = "NULL", CObj(DBNull.Value), CObj(ubicacion)))
+            cmd.Parameters.AddWithValue("@ULTIMOINVENTARIO", If(ultimoInventario = "NULL", CObj(DBNull.Value), ultimoInventario))
+            cmd.Parameters.AddWithValue("@UBICACION", If(ubicacion = "NULL", CObj(DBNull.Value), ubicacion))
             dr = cmd.ExecuteReader
             dr.Close()
 
