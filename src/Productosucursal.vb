@@ -46,15 +46,6 @@ Public Class Productosucursal
         If cantidadimite = "" Then cantidadimite = "NULL"
         If ultimocostoSuc = "" Then ultimocostoSuc = "NULL"
         If costoPPsuc = "" Then costoPPsuc = "NULL"
-        If codSucursal = "NULL" Then codSucursal = "NULL"
-        If cantidad = "NULL" Then cantidad = "NULL"
-        If stockInicial = "NULL" Then stockInicial = "NULL"
-        If ultimoInventario = "NULL" Then ultimoInventario = "NULL"
-        If ubicacion = "NULL" Then ubicacion = "NULL"
-        If costoPPalcierre = "NULL" Then costoPPalcierre = "NULL"
-        If cantidadimite = "NULL" Then cantidadimite = "NULL"
-        If ultimocostoSuc = "NULL" Then ultimocostoSuc = "NULL"
-        If costoPPsuc = "NULL" Then costoPPsuc = "NULL"
 
         ser.Abrir(sqlc)
         ' The transaction name must match the one passed to Rollback below.
