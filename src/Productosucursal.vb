@@ -187,7 +187,6 @@ Public Class Productosucursal
             Finally
                 dr.Close()
                 ser.Cerrar(sqlc)
-                ser.Cerrar(sqlc)
             End Try
 
         Finally
