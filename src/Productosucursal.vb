@@ -186,7 +186,6 @@ Public Class Productosucursal
                 GET_COD = 0
             Finally
                 dr.Close()
-                ser.Cerrar(sqlc)
             End Try
 
         Finally
